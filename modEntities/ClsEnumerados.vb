@@ -1,0 +1,6 @@
+Public Class ClsEnumerados
+
+    Public Enum Acceso
+        SUPERUSUARIO
+    End Enum
+End Class
