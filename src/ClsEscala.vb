@@ -154,7 +154,7 @@ Public Class ClsEscala
     Private Shared Sub EscalarFuentesHijos(ByVal lstCtrl As Control.ControlCollection, ByVal f As Single, ByVal base As Font)
         For Each c As Control In lstCtrl
             If TypeOf c Is DataGridView Then Continue For
-            If Not EsFuenteAparte(c, base) Then EscalarFuente(c, f, True)
+            If Not TypeOf c Is ToolStrip AndAlso Not EsFuenteAparte(c, base) Then EscalarFuente(c, f, True)
             If TypeOf c Is ToolStrip Then
                 ' Toolbar and menu fonts are scaled whether or not they were set explicitly.
                 EscalarFuente(c, f)

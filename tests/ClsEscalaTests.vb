@@ -106,6 +106,27 @@ Public Class ClsEscalaTests
     End Sub
 
     <Fact>
+    Public Sub AplicarEscalaMenusYMenusContextualesUnaVez()
+        Dim frm As New Form With {.Font = Fuente(9)}
+        Dim menu As New MenuStrip With {.Font = Fuente(10)}
+        Dim archivo As New ToolStripMenuItem("Archivo") With {.Font = Fuente(11)}
+        Dim salir As New ToolStripMenuItem("Salir") With {.Font = Fuente(11)}
+        archivo.DropDownItems.Add(salir)
+        menu.Items.Add(archivo)
+        Dim contextual As New ContextMenuStrip With {.Font = Fuente(10)}
+        Dim copiar As New ToolStripMenuItem("Copiar") With {.Font = Fuente(11)}
+        contextual.Items.Add(copiar)
+        Dim texto As New TextBox With {.ContextMenuStrip = contextual}
+        frm.Controls.AddRange({menu, texto})
+        ClsEscala.Aplicar(frm, 1.5F)
+        Assert.Equal(12.0F, menu.Font.Size, 2)
+        Assert.Equal(13.2F, archivo.Font.Size, 2)
+        Assert.Equal(13.2F, salir.Font.Size, 2)
+        Assert.Equal(12.0F, contextual.Font.Size, 2)
+        Assert.Equal(13.2F, copiar.Font.Size, 2)
+    End Sub
+
+    <Fact>
     Public Sub AplicarAjustaLasGrillas()
         Dim frm As New Form With {.Font = Fuente(9)}
         Dim dgv As New DataGridView With {.Font = Fuente(10)}
