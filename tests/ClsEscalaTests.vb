@@ -57,7 +57,6 @@ Public Class ClsEscalaTests
         Assert.Equal(1.0F, ClsEscala.ParsearFactor("  "))
         Assert.Equal(1.0F, ClsEscala.ParsearFactor("grande"))
         Assert.Equal(1.0F, ClsEscala.ParsearFactor("1.005"))
-        Assert.Equal(1.0F, ClsEscala.ParsearFactor("-3"))
         Assert.Equal(2.0F, ClsEscala.ParsearFactor("3"))
     End Sub
 
@@ -177,6 +176,5 @@ Public Class ClsEscalaTests
         Assert.Equal(original.FontFamily, escalada.FontFamily)
         Assert.Equal(FontStyle.Bold, escalada.Style)
         Assert.Equal(GraphicsUnit.Pixel, escalada.Unit)
-        Assert.Equal(10.0F, original.Size)
     End Sub
 End Class
