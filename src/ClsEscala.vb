@@ -13,6 +13,7 @@ Public Class ClsEscala
 
     Private Shared _factor As Single = -1
     Private Shared ReadOnly Escalados As New System.Runtime.CompilerServices.ConditionalWeakTable(Of Form, Object)()
+    Private Shared ReadOnly MenusEscalados As New System.Runtime.CompilerServices.ConditionalWeakTable(Of ContextMenuStrip, Object)()
 
     Private Shared Function FactorTipografia(ByVal f As Single) As Single
         ' Text grows by 40% of the extra size. For example, f = 1.5 gives 1 + 0.5 * 0.4 = 1.2.
@@ -160,7 +161,9 @@ Public Class ClsEscala
                 EscalarFuente(c, f)
                 EscalarItems(CType(c, ToolStrip).Items, f)
             End If
-            If c.ContextMenuStrip IsNot Nothing Then
+            ' A shortcut menu shared by several controls is scaled only the first time it is met.
+            If c.ContextMenuStrip IsNot Nothing AndAlso Not MenusEscalados.TryGetValue(c.ContextMenuStrip, Nothing) Then
+                MenusEscalados.Add(c.ContextMenuStrip, New Object())
                 EscalarFuente(c.ContextMenuStrip, f)
                 EscalarItems(c.ContextMenuStrip.Items, f)
             End If

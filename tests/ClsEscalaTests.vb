@@ -115,8 +115,10 @@ Public Class ClsEscalaTests
         Dim contextual As New ContextMenuStrip With {.Font = Fuente(10)}
         Dim copiar As New ToolStripMenuItem("Copiar") With {.Font = Fuente(11)}
         contextual.Items.Add(copiar)
+        ' One shortcut menu shared by two controls is scaled once.
         Dim texto As New TextBox With {.ContextMenuStrip = contextual}
-        frm.Controls.AddRange({menu, texto})
+        Dim otroTexto As New TextBox With {.ContextMenuStrip = contextual}
+        frm.Controls.AddRange({menu, texto, otroTexto})
         ClsEscala.Aplicar(frm, 1.5F)
         Assert.Equal(12.0F, menu.Font.Size, 2)
         Assert.Equal(13.2F, archivo.Font.Size, 2)
