@@ -319,6 +319,7 @@ Public Class ClsEscala
             ' width.
             Dim fuenteOriginal As New Font(fuenteEscalada.FontFamily, fuenteEscalada.Size / f, fuenteEscalada.Style, fuenteEscalada.Unit)
             Dim anchoOriginal As Integer = TextRenderer.MeasureText(MUESTRA, fuenteOriginal).Width
+            fuenteOriginal.Dispose()
             Dim anchoEscalado As Integer = TextRenderer.MeasureText(MUESTRA, fuenteEscalada).Width
             If anchoOriginal <= 0 Then Return f
             Return Math.Max(f, CSng(anchoEscalado) / CSng(anchoOriginal))
