@@ -46,7 +46,7 @@ Public Class ClsEscala
                                Globalization.CultureInfo.InvariantCulture, n) Then Return 1
         ' Anything under 1.01, including zero and negatives, means no scaling.
         If n < FACTOR_MINIMO Then Return 1
-        If n > FACTOR_MAXIMO Then Return 2
+        If n > FACTOR_MAXIMO Then Return FACTOR_MAXIMO
         Return n
     End Function
 
