@@ -231,8 +231,8 @@ Public Class ClsEscala
             For Each c As DataGridViewColumn In dgv.Columns
                 EscalarFuenteDeEstilo(c.DefaultCellStyle, f, heredada)
                 Dim modo As DataGridViewAutoSizeColumnMode = modoDeCadaColumna(c)
-                ' Only columns with mode None or NotSet (0) are widened here.
-                If modo = DataGridViewAutoSizeColumnMode.None OrElse modo = 0 Then
+                ' Only columns with mode None or NotSet are widened here.
+                If modo = DataGridViewAutoSizeColumnMode.None OrElse modo = DataGridViewAutoSizeColumnMode.NotSet Then
                     c.Width = CInt(Math.Ceiling(c.Width * fc))
                     If c.MinimumWidth > 0 Then c.MinimumWidth = CInt(Math.Ceiling(c.MinimumWidth * fc))
                 End If
