@@ -28,7 +28,7 @@ Public Class ClsEscala
                 Dim valor As String = ""
                 Try
                     valor = parametro.GetValor(NOMBRE_PARAMETRO, "1", "Ampliación general de las pantallas. 1 = tamaño original; 1,15 = 15% más grande. Escala tipografía y controles juntos. Máximo " & FACTOR_MAXIMO.ToString & ".", ClsEnumerados.Acceso.SUPERUSUARIO, "VISUALIZACION")
-                Catch ex As Exception
+                Catch
                 End Try
                 ' If reading the setting fails, valor stays empty and the factor becomes 1.
                 _factor = ParsearFactor(valor)
